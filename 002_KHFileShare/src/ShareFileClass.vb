@@ -172,7 +172,7 @@ Friend Class ShareFileClass
     ''' </summary>
     ''' <returns>True or False if an exception occured</returns>
     ''' <remarks></remarks>
-    Public Function Login() As Boolean
+    Public Function Login() As Boolean Implements iKHShare.Login
 
         'Exists & has it expired?
         If moAuth IsNot Nothing AndAlso moAuth.Expired = False Then
@@ -408,13 +408,13 @@ Friend Class ShareFileClass
     ''' Dropping the token makes Expired return True, and the next Login performs a full
     ''' password grant.
     ''' </summary>
-    Public Sub Logout()
+    Public Sub Logout() Implements iKHShare.Logout
 
         moAuth = Nothing
 
     End Sub
 
-    Public ReadOnly Property Expired() As Boolean
+    Public ReadOnly Property Expired() As Boolean Implements iKHShare.Expired
         Get
             ' With no token held the connection counts as expired, so callers can use Expired
             ' alone to decide whether to call Login.
@@ -625,6 +625,8 @@ Friend Class ShareFileClass
         If oFolder Is Nothing Then Return Nothing
         ' A parsed folder with no Name is treated as a failed lookup.
         If String.IsNullOrEmpty(oFolder.Name) Then Return Nothing
+        ' The folder runs its searches on the connection that fetched it.
+        oFolder.MyShare = Me
         Return oFolder
 
 
@@ -1034,7 +1036,7 @@ Friend Class ShareFileClass
 
     End Function
 
-    Public Function DownloadFile(ByVal sId As String, ByVal sToFolder As String, ByVal sFileName As String, ByRef sDownloadedTo As String) As Boolean
+    Public Function DownloadFile(ByVal sId As String, ByVal sToFolder As String, ByVal sFileName As String, ByRef sDownloadedTo As String) As Boolean Implements iKHShare.DownloadFile
 
         Dim oRequest As Net.HttpWebRequest = Nothing
         Dim oResponse As Net.HttpWebResponse = Nothing
@@ -1459,6 +1461,8 @@ Friend Class ShareFileClass
         If oFolder Is Nothing Then Return Nothing
         ' A reply that parses but carries no Name counts as failure.
         If String.IsNullOrEmpty(oFolder.Name) Then Return Nothing
+        ' The folder runs its searches on the connection that fetched it.
+        oFolder.MyShare = Me
         Return oFolder
 
     End Function
@@ -1676,7 +1680,7 @@ Friend Class ShareFileClass
     ''' This creates a share of the item sParentID for the given recipients and returns the
     ''' share's Uri, or String.Empty on failure.
     ''' </summary>
-    Public Function ShareCreateLink(ByVal sParentID As String, ByVal sEmails As List(Of FileShareRecipient)) As String
+    Public Function ShareCreateLink(ByVal sParentID As String, ByVal sEmails As List(Of FileShareRecipient)) As String Implements iKHShare.ShareCreateLink
 
         Dim oReader As IO.StreamReader
         Dim oRequest As Net.HttpWebRequest = Nothing
@@ -1903,7 +1907,7 @@ Friend Class ShareFileClass
     ''' <summary>
     ''' This returns the folder without children, or Nothing when the lookup fails.
     ''' </summary>
-    Public Function GetFolder(ByVal sId As String) As iKHShareFolder
+    Public Function GetFolder(ByVal sId As String) As iKHShareFolder Implements iKHShare.GetFolder
         Dim oFolder As cShareFileFolder = Nothing
         Dim oNullFolder As iKHShareFolder = Nothing
 
@@ -1919,12 +1923,12 @@ Friend Class ShareFileClass
 
     End Function
 
-    Public Function SharingRootFolder() As iKHShareFolder
+    Public Function SharingRootFolder() As iKHShareFolder Implements iKHShare.SharingRootFolder
         ' The fixed id "allshared" is passed to GetFolder unchanged.
         Return GetFolder("allshared")
     End Function
 
-    Public Function GetFile(ByVal sId As String) As iKHShareFile
+    Public Function GetFile(ByVal sId As String) As iKHShareFile Implements iKHShare.GetFile
 
         Dim oFile As cShareFileChild = Nothing
         Dim oNullFile As iKHShareFile = Nothing
@@ -1945,7 +1949,7 @@ Friend Class ShareFileClass
 
     End Function
 
-    Public Function UploadFile(ByVal sFolderID As String, ByVal sLocalPath As String, ByVal sTitle As String, ByVal sDescription As String) As List(Of iKHShareFile)
+    Public Function UploadFile(ByVal sFolderID As String, ByVal sLocalPath As String, ByVal sTitle As String, ByVal sDescription As String) As List(Of iKHShareFile) Implements iKHShare.UploadFile
 
         Dim oReader As IO.StreamReader
         Dim oRequest As Net.HttpWebRequest = Nothing
@@ -2213,7 +2217,7 @@ Friend Class ShareFileClass
     ''' <summary>
     ''' This wraps ShareCreateFolder and turns any exception into Nothing.
     ''' </summary>
-    Public Function CreateFolder(ByVal sParentID As String, ByVal sName As String, ByVal sDescription As String) As iKHShareFolder
+    Public Function CreateFolder(ByVal sParentID As String, ByVal sName As String, ByVal sDescription As String) As iKHShareFolder Implements iKHShare.CreateFolder
         Try
             Return ShareCreateFolder(sParentID, sName, sDescription)
         Catch
@@ -2410,7 +2414,7 @@ Friend Class ShareFileClass
     ''' This grants every confirmed, enabled employee access to the item sParentID in one bulk
     ''' request. It returns Nothing in every case, so success cannot be read from the result.
     ''' </summary>
-    Public Function DoShare(ByVal sParentID As String, ByVal sFolderName As String) As Object
+    Public Function DoShare(ByVal sParentID As String, ByVal sFolderName As String) As Object Implements iKHShare.DoShare
 
         Dim oReader As IO.StreamReader
         Dim oRequest As Net.HttpWebRequest = Nothing
@@ -2626,7 +2630,7 @@ Friend Class ShareFileClass
     ''' <param name="sNewName">The New Name to set on the object</param>
     ''' <returns>Nothing if an error occured or the Newly Renamed Folder has success</returns>
     ''' <remarks></remarks>
-    Public Function RenameFile(ByVal oFile As cShareFileChild, ByVal sNewName As String) As cShareFileChild
+    Public Function RenameFile(ByVal oFile As cShareFileChild, ByVal sNewName As String) As cShareFileChild Implements iKHShare.RenameFile
 
         Dim oReader As IO.StreamReader
         Dim oRequest As Net.HttpWebRequest = Nothing
@@ -2820,7 +2824,7 @@ Friend Class ShareFileClass
     End Function
 
 
-    Public Function DeleteFile(ByVal sId As String) As Boolean
+    Public Function DeleteFile(ByVal sId As String) As Boolean Implements iKHShare.DeleteFile
 
         Dim oReader As IO.StreamReader
         Dim oRequest As Net.HttpWebRequest = Nothing
@@ -2982,7 +2986,7 @@ Friend Class ShareFileClass
     End Function
 
 
-    Public Function KHFolderAccessURL(ByVal folderid As String) As String
+    Public Function KHFolderAccessURL(ByVal folderid As String) As String Implements iKHShare.KHFolderAccessURL
 
 
         Dim oLink As cShareFileFolderLink
@@ -3170,7 +3174,7 @@ Friend Class ShareFileClass
     ''' <summary>
     ''' This always returns String.Empty. No request is made.
     ''' </summary>
-    Public Function KHFolderPermissionsURL(ByVal folderid As String) As String
+    Public Function KHFolderPermissionsURL(ByVal folderid As String) As String Implements iKHShare.KHFolderPermissionsURL
         Return String.Empty
     End Function
 
@@ -3180,7 +3184,7 @@ Friend Class ShareFileClass
     ''' addresses. Otherwise a request share is created with no recipients and no mail. Either
     ''' way the parsed reply is returned.
     ''' </summary>
-    Public Function ShareRequest(ByVal bEmailThroughAPI As Boolean, ByVal sFolderID As String, ByVal sSubject As String, ByVal sBody As String, ByVal sUsers As List(Of String)) As cShareFileRequest
+    Public Function ShareRequest(ByVal bEmailThroughAPI As Boolean, ByVal sFolderID As String, ByVal sSubject As String, ByVal sBody As String, ByVal sUsers As List(Of String)) As cShareFileRequest Implements iKHShare.ShareRequest
 
         Dim oLink As cShareFileRequest
 

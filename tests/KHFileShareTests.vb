@@ -1,0 +1,185 @@
+Public Class KHFileShareTests
+
+    Private Function NewFolder(ByVal oShare As iKHShare, ByVal sParentId As String, ByVal sName As String) As cShareFileFolder
+        Return oShare.CreateFolder(sParentId, sName, "made by a test")
+    End Function
+
+    <Fact>
+    Public Sub ErrorPathsNeedNoServer()
+        Dim oShare As iKHShare = Connect("offline", nPort:=ClosedPort())
+        Assert.Null(oShare.GetFile(""))
+        Assert.False(oShare.DeleteFile(""))
+        Assert.Null(oShare.CreateFolder("", "Matter", ""))
+        Assert.False(oShare.Login())
+        Assert.True(oShare.Expired)
+        Assert.Equal(String.Empty, oShare.KHFolderPermissionsURL("allshared"))
+    End Sub
+
+    <Fact>
+    Public Sub LoginExpiredLogout()
+        Dim oShare As iKHShare = Connect("server")
+        Assert.True(oShare.Login())
+        Assert.False(oShare.Expired)
+        oShare.Logout()
+        Assert.True(oShare.Expired)
+        Assert.False(Connect("server", "wrong password").Login())
+    End Sub
+
+    <Fact>
+    Public Sub AnExpiredTokenIsReplacedAndAValidOneKept()
+        Dim oShare As iKHShare = Connect("server")
+        Dim nTokens As Integer = Server.Tokens.Count
+        Server.TokenSeconds = 0
+        Try
+            Assert.True(oShare.Login())
+            Assert.True(oShare.Expired)
+            Assert.True(oShare.Login())
+            Assert.Equal(nTokens + 2, Server.Tokens.Count)
+        Finally
+            Server.TokenSeconds = 3600
+        End Try
+        Assert.True(oShare.Login())
+        Assert.True(oShare.Login())
+        Assert.Equal(nTokens + 3, Server.Tokens.Count)
+    End Sub
+
+    <Fact>
+    Public Sub GetFolderAndTheSharingRoot()
+        Dim oShare As iKHShare = Connect("server")
+        oShare.Login()
+        Assert.Equal("Shared Folders", CType(oShare.SharingRootFolder(), cShareFileFolder).Name)
+        Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Get me")
+        Assert.Equal("Get me", CType(oShare.GetFolder(oFolder.Id), cShareFileFolder).Name)
+        Assert.Null(oShare.GetFolder("no-such-id"))
+    End Sub
+
+    <Fact>
+    Public Sub CreateFolderUnderTheRoot()
+        Dim oShare As iKHShare = Connect("server")
+        oShare.Login()
+        Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "M0001 Smith")
+        Assert.Equal("M0001 Smith", oFolder.Name)
+        Assert.Equal("allshared", Server.Items(oFolder.Id).ParentId)
+        Assert.Null(oShare.CreateFolder("no-such-id", "Lost", ""))
+    End Sub
+
+    <Fact>
+    Public Sub UploadGetRenameDownloadDelete()
+        Dim oShare As iKHShare = Connect("server")
+        oShare.Login()
+        Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Files")
+        Dim oUploaded As List(Of iKHShareFile) = oShare.UploadFile(oFolder.Id, TempFile("letter.txt", "Dear client"), "Letter", "First letter")
+        Dim oFile As cShareFileChild = Assert.Single(oUploaded)
+        Assert.Equal("letter.txt", oFile.Name)
+        Assert.Equal(oFolder.Id, oFile.KHParentId)
+
+        Assert.Equal("letter.txt", CType(oShare.GetFile(oFile.Id), cShareFileChild).Name)
+        Assert.Null(oShare.GetFile("no-such-id"))
+
+        Assert.Equal("reply.txt", oShare.RenameFile(oFile, "reply.txt").Name)
+
+        Dim sFolder As String = IO.Path.GetDirectoryName(TempFile("other.txt", ""))
+        Dim sPath As String = Nothing
+        Assert.True(oShare.DownloadFile(oFile.Id, sFolder, "copy.txt", sPath))
+        Assert.Equal("Dear client", IO.File.ReadAllText(sPath))
+
+        Assert.True(oShare.DeleteFile(oFile.Id))
+        Assert.Null(oShare.GetFile(oFile.Id))
+        Assert.False(oShare.DeleteFile(oFile.Id))
+    End Sub
+
+    <Fact>
+    Public Sub DownloadKeepsAFileAlreadyAtThePath()
+        Dim oShare As iKHShare = Connect("server")
+        oShare.Login()
+        Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Downloads")
+        Dim oFile As cShareFileChild = oShare.UploadFile(oFolder.Id, TempFile("new.txt", "new"), "", "")(0)
+        Dim sExisting As String = TempFile("old.txt", "old")
+        Dim sPath As String = Nothing
+        Assert.True(oShare.DownloadFile(oFile.Id, IO.Path.GetDirectoryName(sExisting), "old.txt", sPath))
+        Assert.Equal("old", IO.File.ReadAllText(sPath))
+        Assert.False(oShare.DownloadFile("no-such-id", IO.Path.GetDirectoryName(sExisting), "none.txt", sPath))
+        Assert.Equal(String.Empty, sPath)
+    End Sub
+
+    <Fact>
+    Public Sub ALargeUploadCanBeStopped()
+        Dim oShare As iKHShare = Connect("server")
+        oShare.Login()
+        Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Large")
+        Dim sPath As String = TempFile("large.bin", "")
+        Using oStream As New IO.FileStream(sPath, IO.FileMode.Open)
+            oStream.SetLength(11 * 1024 * 1024)
+        End Using
+        Dim sAsked As String = Nothing
+        AddHandler oShare.LargeFileUpload, Sub(sFile As String, ByRef bContinue As Boolean)
+                                               sAsked = sFile
+                                               bContinue = False
+                                           End Sub
+        Assert.Null(oShare.UploadFile(oFolder.Id, sPath, "", ""))
+        Assert.Equal(sPath, sAsked)
+        Assert.DoesNotContain(Server.Items.Values, Function(i) i.ParentId = oFolder.Id)
+    End Sub
+
+    <Fact>
+    Public Sub RecentFilesAtAnyDepthFromTheCutOff()
+        Dim oShare As iKHShare = Connect("server")
+        oShare.Login()
+        Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Collaboration")
+        Dim oMatter As cShareFileFolder = NewFolder(oShare, oFolder.Id, "M0002")
+        oShare.UploadFile(oMatter.Id, TempFile("recent.txt", "recent"), "", "")
+
+        Dim oResults = CType(oShare.GetFolder(oFolder.Id), iKHShareFolder).KHRecentFiles(Date.Now.AddHours(-30)).KHResults
+        Assert.Equal(oMatter.Id, Assert.Single(oResults).KHFile.KHParentId)
+        Assert.Empty(oFolder.KHRecentFiles(Date.Now.AddMinutes(5)).KHResults)
+    End Sub
+
+    <Fact>
+    Public Sub DoShareGrantsConfirmedEnabledEmployees()
+        Dim oShare As iKHShare = Connect("server")
+        oShare.Login()
+        Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Staff")
+        Assert.Null(oShare.DoShare(oFolder.Id, "Staff"))
+        Assert.Equal({"em1"}, Server.AccessControls.Where(Function(a) a.Key = oFolder.Id).Select(Function(a) a.Value))
+    End Sub
+
+    <Fact>
+    Public Sub ShareCreateLinkMakesAUserForEachRecipient()
+        Dim oShare As iKHShare = Connect("server")
+        oShare.Login()
+        Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Linked")
+        Dim oRecipients As New List(Of FileShareRecipient) From {
+            New FileShareRecipient With {.Email = "ann@client.example", .FirstName = "Ann", .LastName = "Client"},
+            New FileShareRecipient With {.Email = "bob@client.example", .FirstName = "Bob", .LastName = "Client"}}
+        Dim sUri As String = oShare.ShareCreateLink(oFolder.Id, oRecipients)
+        Dim oStored = Server.Shares.Single(Function(s) s("Uri") = sUri)
+        Assert.Equal(oFolder.Id, oStored("Items")(0)("Id"))
+        Dim oUserIds = Server.Users.Where(Function(u) u("Email").ToString.EndsWith("@client.example")).Select(Function(u) u("Id"))
+        Assert.Equal(oUserIds, CType(oStored("Recipients"), IEnumerable(Of Object)).Select(Function(r) r("User")("Id")))
+    End Sub
+
+    <Fact>
+    Public Sub ShareRequestWithAndWithoutMail()
+        Dim oShare As iKHShare = Connect("server")
+        oShare.Login()
+        Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Requests")
+        Dim oMailed As cShareFileRequest = oShare.ShareRequest(True, oFolder.Id, "Please upload", "Body", New List(Of String) From {"ann@client.example", "not an address", ""})
+        Assert.Equal({"ann@client.example"}, Server.Shares.Single(Function(s) s("Id") = oMailed.Id)("Emails"))
+
+        Dim oLink As cShareFileRequest = oShare.ShareRequest(False, oFolder.Id, "Upload here", "", New List(Of String))
+        Dim oStored = Server.Shares.Single(Function(s) s("Id") = oLink.Id)
+        Assert.Equal("Request", oStored("ShareType"))
+        Assert.Equal(oFolder.Id, oStored("Parent")("Id"))
+        Assert.False(String.IsNullOrEmpty(oLink.Uri))
+    End Sub
+
+    <Fact>
+    Public Sub FolderLinks()
+        Dim oShare As iKHShare = Connect("server")
+        oShare.Login()
+        Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Web")
+        Assert.Equal("https://practice.sharefile.com/home/shared/" & oFolder.Id, oShare.KHFolderAccessURL(oFolder.Id))
+        Assert.Equal(String.Empty, oShare.KHFolderPermissionsURL(oFolder.Id))
+    End Sub
+
+End Class
