@@ -3,10 +3,6 @@
 ' client's proxy setting sends for {host}.sf-api.com:443, speaks TLS inside the tunnel with the
 ' certificate made by make-certificates.sh, and serves the calls that KHFileShare makes on an
 ' in-memory store. One request a tunnel.
-Imports System.Net.Security
-Imports System.Net.Sockets
-Imports System.Security.Cryptography.X509Certificates
-Imports System.Text.RegularExpressions
 
 ''' <summary>
 ''' One item of the store: a folder, or a file with its bytes.
