@@ -45,8 +45,7 @@ Public Class KHFileShareTests
 
     <Fact>
     Public Sub GetFolderAndTheSharingRoot()
-        Dim oShare As iKHShare = Connect("server")
-        oShare.Login()
+        Dim oShare As iKHShare = LoggedOn()
         Assert.Equal("Shared Folders", CType(oShare.SharingRootFolder(), cShareFileFolder).Name)
         Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Get me")
         Assert.Equal("Get me", CType(oShare.GetFolder(oFolder.Id), cShareFileFolder).Name)
@@ -55,45 +54,77 @@ Public Class KHFileShareTests
 
     <Fact>
     Public Sub CreateFolderUnderTheRoot()
-        Dim oShare As iKHShare = Connect("server")
-        oShare.Login()
+        Dim oShare As iKHShare = LoggedOn()
         Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "M0001 Smith")
         Assert.Equal("M0001 Smith", oFolder.Name)
         Assert.Equal("allshared", Server.Items(oFolder.Id).ParentId)
         Assert.Null(oShare.CreateFolder("no-such-id", "Lost", ""))
     End Sub
 
-    <Fact>
-    Public Sub UploadGetRenameDownloadDelete()
-        Dim oShare As iKHShare = Connect("server")
-        oShare.Login()
+    Private Function UploadedFile(ByVal oShare As iKHShare, ByVal sName As String) As cShareFileChild
         Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Files")
-        Dim oUploaded As List(Of iKHShareFile) = oShare.UploadFile(oFolder.Id, TempFile("letter.txt", "Dear client"), "Letter", "First letter")
-        Dim oFile As cShareFileChild = Assert.Single(oUploaded)
+        Return oShare.UploadFile(oFolder.Id, TempFile(sName, "Dear client"), "", "")(0)
+    End Function
+
+    <Fact>
+    Public Sub UploadFileStoresItInTheFolder()
+        Dim oShare As iKHShare = LoggedOn()
+        Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Uploads")
+        Dim oFile As cShareFileChild = Assert.Single(oShare.UploadFile(oFolder.Id, TempFile("letter.txt", "Dear client"), "Letter", "First letter"))
         Assert.Equal("letter.txt", oFile.Name)
         Assert.Equal(oFolder.Id, oFile.KHParentId)
+        Assert.Equal("Dear client", Text.Encoding.UTF8.GetString(Server.Items(oFile.Id).Bytes))
+    End Sub
 
-        Assert.Equal("letter.txt", CType(oShare.GetFile(oFile.Id), cShareFileChild).Name)
+    <Fact>
+    Public Sub GetFileByItsId()
+        Dim oShare As iKHShare = LoggedOn()
+        Dim oFile As cShareFileChild = UploadedFile(oShare, "get.txt")
+        Assert.Equal("get.txt", CType(oShare.GetFile(oFile.Id), cShareFileChild).Name)
         Assert.Null(oShare.GetFile("no-such-id"))
+    End Sub
 
-        Assert.Equal("reply.txt", oShare.RenameFile(oFile, "reply.txt").Name)
-
+    <Fact>
+    Public Sub DownloadFileToAFolder()
+        Dim oShare As iKHShare = LoggedOn()
+        Dim oFile As cShareFileChild = UploadedFile(oShare, "download.txt")
         Dim sFolder As String = IO.Path.GetDirectoryName(TempFile("other.txt", ""))
         Dim sPath As String = Nothing
         Assert.True(oShare.DownloadFile(oFile.Id, sFolder, "copy.txt", sPath))
+        Assert.Equal(IO.Path.Combine(sFolder, "copy.txt"), sPath)
         Assert.Equal("Dear client", IO.File.ReadAllText(sPath))
+    End Sub
 
+    <Fact>
+    Public Sub RenameFileGivesTheRenamedFile()
+        Dim oShare As iKHShare = LoggedOn()
+        Dim oFile As cShareFileChild = UploadedFile(oShare, "draft.txt")
+        Assert.Equal("final.txt", oShare.RenameFile(oFile, "final.txt").Name)
+        Assert.Equal("final.txt", Server.Items(oFile.Id).Name)
+    End Sub
+
+    <Fact>
+    Public Sub DeleteFileOnceOnly()
+        Dim oShare As iKHShare = LoggedOn()
+        Dim oFile As cShareFileChild = UploadedFile(oShare, "delete.txt")
         Assert.True(oShare.DeleteFile(oFile.Id))
         Assert.Null(oShare.GetFile(oFile.Id))
         Assert.False(oShare.DeleteFile(oFile.Id))
     End Sub
 
     <Fact>
+    Public Sub EveryRequestGoesThroughTheConnectionsProxy()
+        Dim oShare As iKHShare = LoggedOn()
+        oShare.ProxyPort = ClosedPort()
+        Assert.Null(oShare.SharingRootFolder())
+        oShare.ProxyPort = Server.Port
+        Assert.NotNull(oShare.SharingRootFolder())
+    End Sub
+
+    <Fact>
     Public Sub DownloadKeepsAFileAlreadyAtThePath()
-        Dim oShare As iKHShare = Connect("server")
-        oShare.Login()
-        Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Downloads")
-        Dim oFile As cShareFileChild = oShare.UploadFile(oFolder.Id, TempFile("new.txt", "new"), "", "")(0)
+        Dim oShare As iKHShare = LoggedOn()
+        Dim oFile As cShareFileChild = UploadedFile(oShare, "new.txt")
         Dim sExisting As String = TempFile("old.txt", "old")
         Dim sPath As String = Nothing
         Assert.True(oShare.DownloadFile(oFile.Id, IO.Path.GetDirectoryName(sExisting), "old.txt", sPath))
@@ -104,8 +135,7 @@ Public Class KHFileShareTests
 
     <Fact>
     Public Sub ALargeUploadCanBeStopped()
-        Dim oShare As iKHShare = Connect("server")
-        oShare.Login()
+        Dim oShare As iKHShare = LoggedOn()
         Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Large")
         Dim sPath As String = TempFile("large.bin", "")
         Using oStream As New IO.FileStream(sPath, IO.FileMode.Open)
@@ -123,8 +153,7 @@ Public Class KHFileShareTests
 
     <Fact>
     Public Sub RecentFilesAtAnyDepthFromTheCutOff()
-        Dim oShare As iKHShare = Connect("server")
-        oShare.Login()
+        Dim oShare As iKHShare = LoggedOn()
         Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Collaboration")
         Dim oMatter As cShareFileFolder = NewFolder(oShare, oFolder.Id, "M0002")
         oShare.UploadFile(oMatter.Id, TempFile("recent.txt", "recent"), "", "")
@@ -136,8 +165,7 @@ Public Class KHFileShareTests
 
     <Fact>
     Public Sub DoShareGrantsConfirmedEnabledEmployees()
-        Dim oShare As iKHShare = Connect("server")
-        oShare.Login()
+        Dim oShare As iKHShare = LoggedOn()
         Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Staff")
         Assert.Null(oShare.DoShare(oFolder.Id, "Staff"))
         Assert.Equal({"em1"}, Server.AccessControls.Where(Function(a) a.Key = oFolder.Id).Select(Function(a) a.Value))
@@ -145,8 +173,7 @@ Public Class KHFileShareTests
 
     <Fact>
     Public Sub ShareCreateLinkMakesAUserForEachRecipient()
-        Dim oShare As iKHShare = Connect("server")
-        oShare.Login()
+        Dim oShare As iKHShare = LoggedOn()
         Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Linked")
         Dim oRecipients As New List(Of FileShareRecipient) From {
             New FileShareRecipient With {.Email = "ann@client.example", .FirstName = "Ann", .LastName = "Client"},
@@ -160,8 +187,7 @@ Public Class KHFileShareTests
 
     <Fact>
     Public Sub ShareRequestWithAndWithoutMail()
-        Dim oShare As iKHShare = Connect("server")
-        oShare.Login()
+        Dim oShare As iKHShare = LoggedOn()
         Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Requests")
         Dim oMailed As cShareFileRequest = oShare.ShareRequest(True, oFolder.Id, "Please upload", "Body", New List(Of String) From {"ann@client.example", "not an address", ""})
         Assert.Equal({"ann@client.example"}, Server.Shares.Single(Function(s) s("Id") = oMailed.Id)("Emails"))
@@ -175,8 +201,7 @@ Public Class KHFileShareTests
 
     <Fact>
     Public Sub FolderLinks()
-        Dim oShare As iKHShare = Connect("server")
-        oShare.Login()
+        Dim oShare As iKHShare = LoggedOn()
         Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Web")
         Assert.Equal("https://practice.sharefile.com/home/shared/" & oFolder.Id, oShare.KHFolderAccessURL(oFolder.Id))
         Assert.Equal(String.Empty, oShare.KHFolderPermissionsURL(oFolder.Id))

@@ -33,6 +33,12 @@ Public Module StandIn
         Return FileShareHandler.FileShares(sName).FileShareConnection
     End Function
 
+    Public Function LoggedOn() As iKHShare
+        Dim oShare As iKHShare = Connect("server")
+        Assert.True(oShare.Login())
+        Return oShare
+    End Function
+
     Public Function ClosedPort() As Integer
         Dim oListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         oListener.Start()

@@ -71,7 +71,7 @@ Public Class ShareFileServer
         moListener.Stop()
     End Sub
 
-    Public Function NewId(ByVal sPrefix As String) As String
+    Private Function NewId(ByVal sPrefix As String) As String
         SyncLock Items
             mnNextId += 1
             Return sPrefix & mnNextId.ToString("000000")
