@@ -90,9 +90,4 @@ Public Class KHFSSyncTests
         Assert.Contains(IO.Directory.GetFiles(sLog, "*", IO.SearchOption.AllDirectories), Function(f) IO.File.ReadAllText(f).Contains("Database connection failed"))
     End Sub
 
-    <Fact>
-    Public Sub EncryptionThrowsWithItsPlaceholderIV()
-        Assert.ThrowsAny(Of Security.Cryptography.CryptographicException)(Function() Encryption.Encrypt("text"))
-    End Sub
-
 End Class

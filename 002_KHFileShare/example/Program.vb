@@ -14,7 +14,9 @@ Module Program
         FileShareHandler.FileShares("Example server") = oFileShare
         Dim oShare As iKHShare = FileShareHandler.FileShares("Example server").FileShareConnection
 
-        Console.WriteLine("Login: " & oShare.Login())
+        Dim bLoggedOn As Boolean = oShare.Login()
+        Console.WriteLine("Login: " & bLoggedOn)
+        If Not bLoggedOn Then Return
         Dim oFolder As cShareFileFolder = oShare.CreateFolder(CType(oShare.SharingRootFolder, cShareFileFolder).Id, "Example " & Date.Now.ToString("yyyyMMdd HHmmss"), "Made by the example")
         Console.WriteLine("CreateFolder: " & oFolder.Name & " (" & oFolder.Id & ")")
 
