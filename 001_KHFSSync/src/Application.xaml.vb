@@ -102,9 +102,9 @@ Partial Public Class Application
             If ds IsNot Nothing Then
                 If ds.Tables IsNot Nothing AndAlso ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows IsNot Nothing AndAlso ds.Tables(0).Rows.Count > 0 Then
                     For Each dtr In ds.Tables(0).Rows
-                        ' DataRow values are assigned directly, and nothing in this loop is
-                        ' wrapped in a Try. A DBNull here, or a failure reaching the share, ends
-                        ' the iteration before the refresh list and the sync run.
+                        ' A DBNull here, or a failure reaching the share, is logged and the loop
+                        ' goes on with the next server.
+                        Try
                         Dim FsServerID As Integer = dtr("id")
                         Dim FolderName As String = dtr("Folder")
                         ' Select the matters for which recently have been created files.
@@ -160,6 +160,9 @@ Partial Public Class Application
                                 End If
                             End If
                         Next
+                        Catch ex As Exception
+                            Globals.WriteEventLogError("GetFileServerFolders", ex)
+                        End Try
                     Next
                 End If
                 ' The dataset is released and cleared before the variable is reused for the
