@@ -122,15 +122,23 @@ Public Class KHFileShareTests
     End Sub
 
     <Fact>
-    Public Sub DownloadKeepsAFileAlreadyAtThePath()
+    Public Sub AFailedDownloadReportsFalseAndKeepsAFileAlreadyAtThePath()
         Dim oShare As iKHShare = LoggedOn()
         Dim oFile As cShareFileChild = UploadedFile(oShare, "new.txt")
         Dim sExisting As String = TempFile("old.txt", "old")
+        Dim sFolder As String = IO.Path.GetDirectoryName(sExisting)
         Dim sPath As String = Nothing
-        Assert.True(oShare.DownloadFile(oFile.Id, IO.Path.GetDirectoryName(sExisting), "old.txt", sPath))
-        Assert.Equal("old", IO.File.ReadAllText(sPath))
-        Assert.False(oShare.DownloadFile("no-such-id", IO.Path.GetDirectoryName(sExisting), "none.txt", sPath))
+        Assert.False(oShare.DownloadFile(oFile.Id, sFolder, "old.txt", sPath))
         Assert.Equal(String.Empty, sPath)
+        Assert.Equal("old", IO.File.ReadAllText(sExisting))
+        Assert.False(oShare.DownloadFile("no-such-id", sFolder, "none.txt", sPath))
+
+        Dim sLarge As String = TempFile("large.bin", "")
+        IO.File.WriteAllBytes(sLarge, New Byte(1024 * 1024 - 1) {})
+        Dim oLarge As cShareFileChild = oShare.UploadFile(oFile.KHParentId, sLarge, "", "")(0)
+        oShare.ProxyPort = CutOffPort(64 * 1024)
+        Assert.False(oShare.DownloadFile(oLarge.Id, sFolder, "cut.bin", sPath))
+        Assert.False(IO.File.Exists(IO.Path.Combine(sFolder, "cut.bin")))
     End Sub
 
     <Fact>
@@ -167,7 +175,10 @@ Public Class KHFileShareTests
     Public Sub DoShareGrantsConfirmedEnabledEmployees()
         Dim oShare As iKHShare = LoggedOn()
         Dim oFolder As cShareFileFolder = NewFolder(oShare, "allshared", "Staff")
+        oShare.ProxyPort = ClosedPort()
         Assert.Null(oShare.DoShare(oFolder.Id, "Staff"))
+        oShare.ProxyPort = Server.Port
+        Assert.True(oShare.DoShare(oFolder.Id, "Staff"))
         Assert.Equal({"em1"}, Server.AccessControls.Where(Function(a) a.Key = oFolder.Id).Select(Function(a) a.Value))
     End Sub
 

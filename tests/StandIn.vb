@@ -47,6 +47,37 @@ Public Module StandIn
         Return nPort
     End Function
 
+    ''' <summary>
+    ''' A port for one tunnel to the stand-in, cut off after the first nBytes of its reply.
+    ''' </summary>
+    Public Function CutOffPort(ByVal nBytes As Integer) As Integer
+        Dim oListener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        oListener.Start()
+        Threading.ThreadPool.QueueUserWorkItem(
+            Sub()
+                Using oClient As Net.Sockets.TcpClient = oListener.AcceptTcpClient(), oServer As New Net.Sockets.TcpClient("127.0.0.1", Server.Port)
+                    oListener.Stop()
+                    Threading.ThreadPool.QueueUserWorkItem(Sub()
+                                                               Try
+                                                                   oClient.GetStream.CopyTo(oServer.GetStream)
+                                                               Catch
+                                                               End Try
+                                                           End Sub)
+                    Dim oBuffer(nBytes - 1) As Byte
+                    Dim nRead, n As Integer
+                    Try
+                        Do
+                            n = oServer.GetStream.Read(oBuffer, nRead, nBytes - nRead)
+                            oClient.GetStream.Write(oBuffer, nRead, n)
+                            nRead += n
+                        Loop Until n = 0 OrElse nRead = nBytes
+                    Catch
+                    End Try
+                End Using
+            End Sub)
+        Return CType(oListener.LocalEndpoint, Net.IPEndPoint).Port
+    End Function
+
     Public Function TempFile(ByVal sName As String, ByVal sText As String) As String
         Dim sFolder As String = IO.Path.Combine(IO.Path.GetTempPath, Guid.NewGuid.ToString("N"))
         IO.Directory.CreateDirectory(sFolder)

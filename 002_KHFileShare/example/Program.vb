@@ -29,7 +29,7 @@ Module Program
             Dim oFound As cShareFileChild = oResult.KHFile
             Console.WriteLine("KHRecentFiles: " & oFound.Name & " (" & oFound.Id & ") in " & oFound.KHParentId)
             Dim sDownloadedTo As String = String.Empty
-            Dim sFolder As String = IO.Path.Combine(IO.Path.GetTempPath, oFound.Id)
+            Dim sFolder As String = IO.Path.Combine(IO.Path.GetTempPath, Guid.NewGuid.ToString("N"))
             IO.Directory.CreateDirectory(sFolder)
             Console.WriteLine("DownloadFile: " & oShare.DownloadFile(oFound.Id, sFolder, oFound.Name, sDownloadedTo) & " " & sDownloadedTo &
                               " (" & New IO.FileInfo(sDownloadedTo).Length & " bytes)")

@@ -47,7 +47,8 @@ Friend Class ShareFileClass
     ''' <remarks></remarks>
     Private moAuth As cShareFileAuthorisation = Nothing
     ''' <summary>
-    ''' Filled on the first call to Employees and kept for the life of this instance.
+    ''' Filled on the first call to Employees that gets a list, and kept for the life of this
+    ''' instance.
     ''' </summary>
     Private moEmployees As List(Of cShareFileEmployee)
 
@@ -128,8 +129,8 @@ Friend Class ShareFileClass
         End Get
         Set(ByVal value As String)
             msHostname = value
-            msRootURL = String.Format(msRootURL, value)
-            msAuthorisationURL = String.Format(msAuthorisationURL, value)
+            msRootURL = String.Format("https://{0}.sf-api.com/sf/v3", value)
+            msAuthorisationURL = String.Format("https://{0}.sf-api.com/oauth/token", value)
         End Set
     End Property
 
@@ -1044,6 +1045,7 @@ Friend Class ShareFileClass
         ' The target path is fixed before the request, and the final existence check tests
         ' this same path.
         Dim sDownloadFilePath As String = IO.Path.Combine(sToFolder, sFileName)
+        Dim bDownloaded As Boolean = False
 
         Dim oSB As New Text.StringBuilder
 
@@ -1073,8 +1075,7 @@ Friend Class ShareFileClass
 
                 ' HttpWebRequest follows redirects by default, so the final response is
                 ' normally the file itself with status OK. Found is accepted as well. Any
-                ' other success status skips the copy, and the method then returns False
-                ' unless a file already exists at the path.
+                ' other success status skips the copy, and the method then returns False.
                 If oResponse.StatusCode = Net.HttpStatusCode.Found Or oResponse.StatusCode = Net.HttpStatusCode.OK Then
 
                     Dim buffer As Byte()
@@ -1096,9 +1097,8 @@ Friend Class ShareFileClass
                     If oInStream IsNot Nothing Then
                         Try
                             ' FileMode.CreateNew throws if a file already exists at the path.
-                            ' The exception is swallowed and nothing is written, but the
-                            ' existence check at the end still returns True and reports the
-                            ' existing file as the download.
+                            ' The exception is swallowed, nothing is written and the existing
+                            ' file is kept, so the method returns False.
                             oWriteStream = New IO.FileStream(sDownloadFilePath, IO.FileMode.CreateNew) ' Stream to write file
                         Catch
 
@@ -1107,13 +1107,18 @@ Friend Class ShareFileClass
 
                     If oWriteStream IsNot Nothing Then
                         ' Read returns 0 only at the end of the response stream. A short read
-                        ' greater than 0 is written as is and the loop carries on.
-                        Do
-                            iLength = oInStream.Read(buffer, 0, numBytesToRead)
-                            If iLength > 0 Then
-                                oWriteStream.Write(buffer, 0, iLength)
-                            End If
-                        Loop Until iLength = 0
+                        ' greater than 0 is written as is and the loop carries on. A failed
+                        ' read leaves bDownloaded False, and the part written is deleted below.
+                        Try
+                            Do
+                                iLength = oInStream.Read(buffer, 0, numBytesToRead)
+                                If iLength > 0 Then
+                                    oWriteStream.Write(buffer, 0, iLength)
+                                End If
+                            Loop Until iLength = 0
+                            bDownloaded = True
+                        Catch
+                        End Try
                     End If
 
 
@@ -1127,6 +1132,11 @@ Friend Class ShareFileClass
                         End Try
                         Try
                             oWriteStream.Dispose()
+                        Catch ex As Exception
+
+                        End Try
+                        Try
+                            If Not bDownloaded Then IO.File.Delete(sDownloadFilePath)
                         Catch ex As Exception
 
                         End Try
@@ -1240,9 +1250,8 @@ Friend Class ShareFileClass
 
 
         ' test the file now exists or not and valid length and age etc
-        If IO.File.Exists(sDownloadFilePath) Then
-            ' Success is judged only by a file existing at the target path. Neither the status
-            ' code nor the number of bytes copied is checked here.
+        If bDownloaded AndAlso IO.File.Exists(sDownloadFilePath) Then
+            ' Success is a copy read to the end of the response into a file this call created.
             sDownloadedTo = sDownloadFilePath
             Return True
         End If
@@ -1718,7 +1727,7 @@ Friend Class ShareFileClass
 
             ' Each recipient costs its own user-creation request, made while this share
             ' request is still open and before its body is written. A recipient whose creation
-            ' fails is still added, with an empty Id.
+            ' fails ends the method with String.Empty.
             For Each oEmail In sEmails
 
                 Dim oRecipient As New cShareFileRecipient
@@ -1726,6 +1735,7 @@ Friend Class ShareFileClass
                 oRecipient.User = oRecipientUser
 
                 oRecipientUser.Id = Me.ShareCreateUser(oEmail)
+                If String.IsNullOrEmpty(oRecipientUser.Id) Then Return String.Empty
 
                 oNewLink.Recipients.Add(oRecipient)
 
@@ -2193,11 +2203,8 @@ Friend Class ShareFileClass
         If oUploadResult IsNot Nothing AndAlso Not oUploadResult.UploadError Then
             For Each oUpFile In oUploadResult.UploadedFiles
 
-                ' Each uploaded file is fetched again through the shared KHShare connection,
-                ' not through Me. The constructor sets KHShare to the most recently created
-                ' instance, so with several instances alive this lookup uses whichever was
-                ' built last, with that instance's host and token.
-                Dim sUploadFile As iKHShareFile = KHCitrixShareFileConnection.KHShare.GetFile(oUpFile.id)
+                ' Each uploaded file is fetched again through this connection.
+                Dim sUploadFile As iKHShareFile = Me.GetFile(oUpFile.id)
 
                 ' A file that cannot be fetched back is still added, as a Nothing entry in the
                 ' list.
@@ -2230,8 +2237,7 @@ Friend Class ShareFileClass
 
     Private Function Employees() As List(Of cShareFileEmployee)
 
-        ' Once set, the cache is returned without a request, even when it is an empty list
-        ' left by a failed fetch.
+        ' Once set, the cache is returned without a request.
         If Not moEmployees Is Nothing Then Return moEmployees
 
         Dim oEmployeeList As cShareFileEmployeeList
@@ -2391,9 +2397,9 @@ Friend Class ShareFileClass
 
         oEmployeeList = oSerializer1.Deserialize(Of cShareFileEmployeeList)(sResults)
 
+        ' A failed request gives no list, and nothing is cached, so the next call asks again.
         If oEmployeeList Is Nothing Then
-            moEmployees = New List(Of cShareFileEmployee)
-            Return moEmployees
+            Return New List(Of cShareFileEmployee)
         End If
 
         If oEmployeeList.value Is Nothing Then
@@ -2412,7 +2418,7 @@ Friend Class ShareFileClass
 
     ''' <summary>
     ''' This grants every confirmed, enabled employee access to the item sParentID in one bulk
-    ''' request. It returns Nothing in every case, so success cannot be read from the result.
+    ''' request. It returns True when the server accepts the request, and Nothing when it fails.
     ''' </summary>
     Public Function DoShare(ByVal sParentID As String, ByVal sFolderName As String) As Object Implements iKHShare.DoShare
 
@@ -2423,6 +2429,7 @@ Friend Class ShareFileClass
         oReader = Nothing
 
         Dim sResults As String = String.Empty
+        Dim bShared As Boolean = False
         Dim oSB As New Text.StringBuilder
         oSB.Append(msRootURL)
         oSB.Append("/Items")
@@ -2491,6 +2498,7 @@ Friend Class ShareFileClass
 
             oResponse = oRequest.GetResponse
             oRequest = Nothing
+            bShared = True
 
             If oResponse IsNot Nothing Then
                 oReader = New IO.StreamReader(oResponse.GetResponseStream())
@@ -2615,10 +2623,10 @@ Friend Class ShareFileClass
             End If
         End Try
 
-        ' Both branches return Nothing, so the reply body is read but never used.
-        If String.IsNullOrEmpty(sResults) Then Return Nothing
+        ' The reply body is read but never used.
+        If Not bShared Then Return Nothing
 
-        Return Nothing
+        Return True
 
 
     End Function
