@@ -16,8 +16,8 @@ Partial Public Class Application
 
 
     Public Sub MyMain()
-        Dim caller As String() = Environment.GetCommandLineArgs()
-        For Each item As String In caller
+        Dim sArgs As String() = Environment.GetCommandLineArgs()
+        For Each item As String In sArgs
             ' Any command line argument equal to /install, ignoring case, registers the service
             ' and ends the run before any registry or database work.
             If item.ToLower = "/install" Then
@@ -26,22 +26,22 @@ Partial Public Class Application
             End If
         Next
 
-        Dim SynchkHRegKey As Microsoft.Win32.RegistryKey = Nothing
+        Dim oServiceRegKey As Microsoft.Win32.RegistryKey = Nothing
         ' If the key cannot be opened the failure is ignored and debug mode stays off.
         Try
-            SynchkHRegKey = Globals.GetKHSyncServiceRegistryKey
+            oServiceRegKey = Globals.GetKHSyncServiceRegistryKey
         Catch ex As Exception
 
         End Try
 
         Dim sDebugMode As String = String.Empty
         Try
-            If SynchkHRegKey IsNot Nothing Then
-                sDebugMode = SynchkHRegKey.GetValue("DebugMode", String.Empty)
+            If oServiceRegKey IsNot Nothing Then
+                sDebugMode = oServiceRegKey.GetValue("DebugMode", String.Empty)
                 ' A missing value is created as "False" so it appears in the registry ready to be
                 ' edited. Only the exact string "True" turns debug mode on.
                 If sDebugMode = String.Empty Then
-                    SynchkHRegKey.SetValue("DebugMode", "False", Microsoft.Win32.RegistryValueKind.String)
+                    oServiceRegKey.SetValue("DebugMode", "False", Microsoft.Win32.RegistryValueKind.String)
                     sDebugMode = "False"
                 End If
             End If
@@ -82,7 +82,6 @@ Partial Public Class Application
             ' To do so, sync recently created files!
 
             ' Select from Matters 
-            Dim ThisDT As DateTime = System.DateTime.Now
             Dim SQLStm As String
             Dim ds As DataSet = Nothing
             Dim dtr As DataRow
@@ -136,10 +135,10 @@ Partial Public Class Application
                                 ' The parameters are logged separately so the failing server and
                                 ' folder pair can be identified. Processing then continues with
                                 ' the next file.
-                                Dim sxx As String = "GetMatterForRecentlyAccessedShareFolder (Data)" & vbCrLf &
+                                Dim sDataEntry As String = "GetMatterForRecentlyAccessedShareFolder (Data)" & vbCrLf &
                                     "   ServerID: " & oFssr.ServerID.ToString & vbCrLf &
                                     "    ParentID: " & oCurrFile.KHParentId
-                                Globals.WriteEventLogEntry(sxx, System.Diagnostics.EventLogEntryType.Error)
+                                Globals.WriteEventLogEntry(sDataEntry, System.Diagnostics.EventLogEntryType.Error)
                             End Try
                             If dsMatters IsNot Nothing Then
                                 If dsMatters.Tables IsNot Nothing AndAlso dsMatters.Tables.Count > 0 AndAlso dsMatters.Tables(0).Rows IsNot Nothing AndAlso dsMatters.Tables(0).Rows.Count > 0 Then
@@ -235,10 +234,6 @@ Partial Public Class Application
             Return
         End If
 
-        If oReg Is Nothing Then
-            Return
-        End If
-
         Dim sWinPath As String = ""
         Try
             sWinPath = oReg.GetValue("InstallRoot") + "v4.0.30319\InstallUtil.exe"
@@ -260,8 +255,8 @@ Partial Public Class Application
             If sName.IndexOf(",") >= 0 Then
                 sName = sName.Substring(0, sName.IndexOf(","))
             End If
-            Dim uriBuilder As New System.Uri(System.Reflection.Assembly.GetExecutingAssembly.CodeBase)
-            sServerPath = uriBuilder.LocalPath
+            Dim oCodeBaseUri As New System.Uri(System.Reflection.Assembly.GetExecutingAssembly.CodeBase)
+            sServerPath = oCodeBaseUri.LocalPath
             sPath = Path.GetDirectoryName(sServerPath)
             sBat = Path.Combine(sPath, "Uninstall.bat")
             ' The service executable must sit in the same folder as this assembly.
