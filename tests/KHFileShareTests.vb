@@ -166,7 +166,7 @@ Public Class KHFileShareTests
         Dim oMatter As cShareFileFolder = NewFolder(oShare, oFolder.Id, "M0002")
         oShare.UploadFile(oMatter.Id, TempFile("recent.txt", "recent"), "", "")
 
-        Dim oResults = CType(oShare.GetFolder(oFolder.Id), iKHShareFolder).KHRecentFiles(Date.Now.AddHours(-30)).KHResults
+        Dim oResults = oShare.GetFolder(oFolder.Id).KHRecentFiles(Date.Now.AddHours(-30)).KHResults
         Assert.Equal(oMatter.Id, Assert.Single(oResults).KHFile.KHParentId)
         Assert.Empty(oFolder.KHRecentFiles(Date.Now.AddMinutes(5)).KHResults)
     End Sub

@@ -27,7 +27,7 @@ Public Interface iKHShare
     Function RenameFile(ByVal oFile As cShareFileChild, ByVal sNewName As String) As cShareFileChild
     Function DeleteFile(ByVal sId As String) As Boolean
     Function DoShare(ByVal sParentID As String, ByVal sFolderName As String) As Object
-    Function ShareCreateLink(ByVal sParentID As String, ByVal sEmails As List(Of FileShareRecipient)) As String
+    Function ShareCreateLink(ByVal sParentID As String, ByVal oRecipients As List(Of FileShareRecipient)) As String
     Function ShareRequest(ByVal bEmailThroughAPI As Boolean, ByVal sFolderID As String, ByVal sSubject As String, ByVal sBody As String, ByVal sUsers As List(Of String)) As cShareFileRequest
     Function KHFolderAccessURL(ByVal folderid As String) As String
     Function KHFolderPermissionsURL(ByVal folderid As String) As String

@@ -834,7 +834,6 @@ Friend Class ShareFileClass
 
 
         Dim oSerializer2 As New JavaScriptSerializer()
-        Dim oFolder As cShareFileFolder = Nothing
 
         ' Maximum characters allowed in a JSON string
         Try
@@ -1480,7 +1479,7 @@ Friend Class ShareFileClass
     ''' This creates an account for the recipient and returns the new user's Id, or String.Empty
     ''' on any failure.
     ''' </summary>
-    Public Function ShareCreateUser(ByVal sEmail As FileShareRecipient) As String
+    Public Function ShareCreateUser(ByVal oRecipient As FileShareRecipient) As String
 
         Dim oReader As IO.StreamReader
         Dim oRequest As Net.HttpWebRequest = Nothing
@@ -1506,9 +1505,9 @@ Friend Class ShareFileClass
             oRequest.ContentType = "application/json"
 
             Dim oAddUser As New cShareFileCreateUser
-            oAddUser.Email = sEmail.Email
-            oAddUser.FirstName = sEmail.FirstName
-            oAddUser.LastName = sEmail.LastName
+            oAddUser.Email = oRecipient.Email
+            oAddUser.FirstName = oRecipient.FirstName
+            oAddUser.LastName = oRecipient.LastName
 
 
             Dim oSerializer As New JavaScriptSerializer()
@@ -1689,7 +1688,7 @@ Friend Class ShareFileClass
     ''' This creates a share of the item sParentID for the given recipients and returns the
     ''' share's Uri, or String.Empty on failure.
     ''' </summary>
-    Public Function ShareCreateLink(ByVal sParentID As String, ByVal sEmails As List(Of FileShareRecipient)) As String Implements iKHShare.ShareCreateLink
+    Public Function ShareCreateLink(ByVal sParentID As String, ByVal oRecipients As List(Of FileShareRecipient)) As String Implements iKHShare.ShareCreateLink
 
         Dim oReader As IO.StreamReader
         Dim oRequest As Net.HttpWebRequest = Nothing
@@ -1728,13 +1727,13 @@ Friend Class ShareFileClass
             ' Each recipient costs its own user-creation request, made while this share
             ' request is still open and before its body is written. A recipient whose creation
             ' fails ends the method with String.Empty.
-            For Each oEmail In sEmails
+            For Each oFileShareRecipient In oRecipients
 
                 Dim oRecipient As New cShareFileRecipient
                 Dim oRecipientUser As New cShareFileUser
                 oRecipient.User = oRecipientUser
 
-                oRecipientUser.Id = Me.ShareCreateUser(oEmail)
+                oRecipientUser.Id = Me.ShareCreateUser(oFileShareRecipient)
                 If String.IsNullOrEmpty(oRecipientUser.Id) Then Return String.Empty
 
                 oNewLink.Recipients.Add(oRecipient)
@@ -1919,7 +1918,6 @@ Friend Class ShareFileClass
     ''' </summary>
     Public Function GetFolder(ByVal sId As String) As iKHShareFolder Implements iKHShare.GetFolder
         Dim oFolder As cShareFileFolder = Nothing
-        Dim oNullFolder As iKHShareFolder = Nothing
 
         Try
             oFolder = ShareFolder(sId, False)
@@ -1927,9 +1925,7 @@ Friend Class ShareFileClass
 
         End Try
 
-        oNullFolder = oFolder
-
-        Return oNullFolder
+        Return oFolder
 
     End Function
 
@@ -1941,7 +1937,6 @@ Friend Class ShareFileClass
     Public Function GetFile(ByVal sId As String) As iKHShareFile Implements iKHShare.GetFile
 
         Dim oFile As cShareFileChild = Nothing
-        Dim oNullFile As iKHShareFile = Nothing
 
         ' An empty id returns Nothing here, before any request is made.
         If String.IsNullOrEmpty(sId) Then Return Nothing
@@ -1952,9 +1947,7 @@ Friend Class ShareFileClass
 
         End Try
 
-        oNullFile = oFile
-
-        Return oNullFile
+        Return oFile
 
 
     End Function
@@ -2204,11 +2197,11 @@ Friend Class ShareFileClass
             For Each oUpFile In oUploadResult.UploadedFiles
 
                 ' Each uploaded file is fetched again through this connection.
-                Dim sUploadFile As iKHShareFile = Me.GetFile(oUpFile.id)
+                Dim oUploadedFile As iKHShareFile = Me.GetFile(oUpFile.id)
 
                 ' A file that cannot be fetched back is still added, as a Nothing entry in the
                 ' list.
-                oUploadedFiles.Add(sUploadFile)
+                oUploadedFiles.Add(oUploadedFile)
 
             Next
 
@@ -2388,14 +2381,14 @@ Friend Class ShareFileClass
 
         ' Unlike most methods here, this parse is not wrapped in a Try, so a parse exception
         ' reaches the caller. DoShare calls this inside its own Try.
-        Dim oSerializer1 As New JavaScriptSerializer()
+        Dim oSerializer As New JavaScriptSerializer()
 
         ' FIRST MASSAGE TO ENSURR OUR EXTENDED SERIAZLER CAN ACTUALLY UNDERSTAND IT.
         sResults = sResults.Replace("odata.metadata", "MetaData")
         sResults = sResults.Replace("odata.type", "DataType")
 
 
-        oEmployeeList = oSerializer1.Deserialize(Of cShareFileEmployeeList)(sResults)
+        oEmployeeList = oSerializer.Deserialize(Of cShareFileEmployeeList)(sResults)
 
         ' A failed request gives no list, and nothing is cached, so the next call asks again.
         If oEmployeeList Is Nothing Then
@@ -2448,8 +2441,8 @@ Friend Class ShareFileClass
             oRequest.Method = "POST"
             oRequest.ContentType = "application/json"
 
-            Dim oAddFolder As New cShareFileAccessShare
-            oAddFolder.NotifyMessage = "Sharing Folder: " & sFolderName
+            Dim oAccessShare As New cShareFileAccessShare
+            oAccessShare.NotifyMessage = "Sharing Folder: " & sFolderName
 
             ' The first call to Employees issues its own request before this one's body is
             ' written.
@@ -2464,14 +2457,14 @@ Friend Class ShareFileClass
                     ' fields keep whatever the class gives them by default.
                     oParam.AccessControl.Principal = oPrincipal
 
-                    oAddFolder.AccessControlParams.Add(oParam)
+                    oAccessShare.AccessControlParams.Add(oParam)
 
                 End If
 
             Next
 
             Dim oSerializer As New JavaScriptSerializer()
-            Dim sJSONString As String = oSerializer.Serialize(oAddFolder)
+            Dim sJSONString As String = oSerializer.Serialize(oAccessShare)
 
             ' now convert the raw JSON back into a normal String
             Dim encoding As New Text.UTF8Encoding
@@ -3161,11 +3154,11 @@ Friend Class ShareFileClass
         sResults = sResults.Replace("odata.type", "DataType")
 
 
-        Dim oSerializer1 As New JavaScriptSerializer()
+        Dim oSerializer As New JavaScriptSerializer()
 
         oLink = Nothing
         Try
-            oLink = oSerializer1.Deserialize(Of cShareFileFolderLink)(sResults)
+            oLink = oSerializer.Deserialize(Of cShareFileFolderLink)(sResults)
         Catch ex As Exception
 
         End Try
@@ -3250,8 +3243,6 @@ Friend Class ShareFileClass
                 oMailRequest.Emails = sTheUsers
                 oMailRequest.Subject = sSubject
                 oMailRequest.Body = sBody
-                ' The existing note covers CCSender. The remaining flags and the -1 expiry are
-                ' passed to the API as set here.
                 oMailRequest.CCSender = False 'non-licensed user can't use this
                 oMailRequest.NotifyOnUpload = True
                 oMailRequest.RequireLogin = False
@@ -3476,7 +3467,7 @@ Friend Class ShareFileClass
 
 #End Region
 
-#Region "Small File Handler"
+#Region "Large File Upload"
 
     Public Event LargeFileUpload As iKHShare.LargeFileUploadEventHandler Implements iKHShare.LargeFileUpload
 
@@ -3492,7 +3483,7 @@ Friend Class ShareFileClass
 
     Public Sub New()
         ' Every new instance replaces the shared KHShare reference, so the last one
-        ' constructed wins. UploadFile reads that reference back to fetch the uploaded files.
+        ' constructed wins.
         KHCitrixShareFileConnection.KHShare = Me
     End Sub
 
